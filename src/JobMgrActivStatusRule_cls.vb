@@ -367,12 +367,12 @@ Public Class JobMgrActivStatusRule_cls
         TimeStamp_p = TimeStampTemp
 
         Dim InfoStr As String = ""
-        ' A status other than Activ or DeActiv leaves InfoStr empty, so the first label reads only
+        ' A status other than Activ or Inactiv leaves InfoStr empty, so the first label reads only
         ' " at".
         If Status = JobMgrActivStatusEnum.Activ Then
             InfoStr = "Activated"
         End If
-        If Status = JobMgrActivStatusEnum.DeActiv Then
+        If Status = JobMgrActivStatusEnum.Inactiv Then
             InfoStr = "Deactivated"
         End If
 

@@ -4,6 +4,13 @@ Namespace ClientCommunication
     JobClient
   End Enum
 
+  ''' <summary>
+  ''' The job-control service a host runs; ISendAndReceive_cls asks its handlers for the current one.
+  ''' </summary>
+  Public Enum JobControl_Services_enum
+    UNK = 0
+  End Enum
+
 
   <Serializable()>
   Public Enum PaketTyp
