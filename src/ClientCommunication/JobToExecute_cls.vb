@@ -289,11 +289,10 @@ Namespace ClientCommunication
         End Property
         Public ReadOnly Property PercentCompleted() As Single
             Get
-                ' 100 * BytesCompleted is Integer arithmetic, so with VB's default overflow
-                ' checking it throws OverflowException once BytesCompleted exceeds 21,474,836. The
-                ' division is floating point: 512 of 2048 gives 25.0. A BytesTotal of 0 returns
+                ' 100.0 makes the product floating point, so no byte count can overflow it. The
+                ' division is floating point too: 512 of 2048 gives 25.0. A BytesTotal of 0 returns
                 ' Infinity, or NaN when nothing is completed, and never throws.
-                Return (100 * BytesCompleted_lp) / BytesTotal_lp
+                Return (100.0 * BytesCompleted_lp) / BytesTotal_lp
             End Get
         End Property
     End Class

@@ -382,9 +382,9 @@ Namespace ClientCommunication
 
 
     Public Shared Function FromByteArray(bytes As Byte()) As TransportPaket_cls
-      ' Through .Result, the TransportPaketDeserializationException arrives wrapped in an
-      ' AggregateException. Awaiting FromByteArrayAsync throws it directly.
-      Return FromByteArrayImpl(bytes, CancellationToken.None, False).Result
+      ' GetResult throws the TransportPaketDeserializationException itself, as awaiting
+      ' FromByteArrayAsync does, not wrapped in an AggregateException.
+      Return FromByteArrayImpl(bytes, CancellationToken.None, False).GetAwaiter().GetResult()
     End Function
 
     Public Shared Function FromByteArrayAsync(bytes As Byte(), cancellationToken As CancellationToken) As Task(Of TransportPaket_cls)
