@@ -1,5 +1,9 @@
 Imports System.IO
 
+' Some tests set environment variables, which is not safe while another thread reads them (as
+' WinForms does when it opens the display), so the tests run one after another.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Temporary files and a filled host info for the tests.
 ''' </summary>
