@@ -24,7 +24,7 @@ Public Module JF_Tools
     End Function
 
     ''' <summary>
-    ''' True for two Nothing, False for one. Arrays and other sequences (but strings) are compared
+    ''' True for two Nothing, False for one. Arrays and other sequences (strings aside) are compared
     ''' element by element, everything else through Equals.
     ''' </summary>
     Public Function ObjectsAreEqual(a_p As Object, b_p As Object) As Boolean

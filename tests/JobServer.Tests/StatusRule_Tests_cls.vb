@@ -52,7 +52,7 @@ Public Class StatusRule_Tests_cls
         Dim copy_lc = JobMgrActivStatusRule_cls.XMLTextToObject(rule_lc.XMLTextGet())
         Assert.Equal(rule_lc.ToString(), copy_lc.ToString())
         Assert.Equal({"site-*", "note", "Export", "Admins", "why", "7"}, {copy_lc.Name, copy_lc.Description, copy_lc.JobPacketName, copy_lc.EMailConfiguration, copy_lc.Reason, copy_lc.JobMgrTblId})
-        Assert.Equal({JobMgrActivStatusTypeEnum.Site}, {copy_lc.Type})
+        Assert.Equal(JobMgrActivStatusTypeEnum.Site, copy_lc.Type)
         Assert.Equal(JobMgrActivStatusEnum.Activ, copy_lc.Status)
         Assert.False(copy_lc.IsActiv)
         Assert.True(copy_lc.SendEMail)
