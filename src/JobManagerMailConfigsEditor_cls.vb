@@ -30,7 +30,7 @@ Public Class JobManagerMailConfigsEditor_cls
         ' Editing support service unavailable.
         If EditorService Is Nothing Then
             ' Default processing.
-            Return MyBase.EditValue(provider, value)
+            Return MyBase.EditValue(context, provider, value)
         End If
 
         Dim RetValue As String
