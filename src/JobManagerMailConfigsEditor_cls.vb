@@ -51,8 +51,8 @@ Public Class JobManagerMailConfigsEditor_cls
         ' After control closed check whether user selected a value and
         ' return it
         If ListBox.SelectedItem Is Nothing Then
-            ' Closing without a choice keeps the current value.
-            RetValue = value.ToString
+            ' Closing without a choice keeps the current value, also when it is still Nothing.
+            RetValue = value?.ToString
         Else
             RetValue = ListBox.SelectedItem.ToString
         End If

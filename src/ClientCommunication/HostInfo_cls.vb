@@ -443,9 +443,9 @@ Namespace ClientCommunication
             Try
 
                 ' /r restarts, /f closes running applications without asking, /t is the delay in
-                ' seconds, /c is the text shown to users. TotalSeconds is a Double, so pass whole
-                ' seconds: 90.5 s would be written as "90.5".
-                Dim ArgumentsCmd = $"/r /f /t {TimeToWait.TotalSeconds} /c ""{comment}"""
+                ' seconds, /c is the text shown to users. TotalSeconds is a Double, so it is
+                ' rounded to whole seconds: "90.5" or "90,5" would be rejected.
+                Dim ArgumentsCmd = $"/r /f /t {CInt(TimeToWait.TotalSeconds)} /c ""{comment}"""
 
                 JF_ProcessStartInfo_lc.Arguments = ArgumentsCmd
                 JF_ProcessStartInfo_lc.CreateNoWindow = False

@@ -113,6 +113,7 @@ Public Class StatusRule_Tests_cls
         Assert.Equal("Admins", editor_lc.EditValue(Nothing, picked_lc, "Default"))
         Assert.True(picked_lc.Closed_lp)
         Assert.Equal("Default", editor_lc.EditValue(Nothing, New DropDownService_cls(), "Default"))
+        Assert.Null(editor_lc.EditValue(Nothing, New DropDownService_cls(), Nothing))
         Assert.Equal("Default", editor_lc.EditValue(Nothing, New System.ComponentModel.Design.ServiceContainer(), "Default"))
     End Sub
 
