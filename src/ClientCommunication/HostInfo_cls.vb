@@ -358,11 +358,11 @@ Namespace ClientCommunication
         ''' </summary>
         ''' <returns>true if required</returns>
         Public Shared Function CheckIfRebootIsRequired() As Boolean
-            Dim xxx = GetSubKeyNames("SOFTWARE\Microsoft\Windows\CurrentVersion\WindowsUpdate\Auto Update")
+            Dim subKeyNames = GetSubKeyNames("SOFTWARE\Microsoft\Windows\CurrentVersion\WindowsUpdate\Auto Update")
 
             ' A pending reboot is signalled only by a subkey named RebootRequired existing under
             ' Auto Update. Its values are never read, and the name match ignores case.
-            Return xxx.Any(Function(x) x.Equals("RebootRequired", StringComparison.InvariantCultureIgnoreCase))
+            Return subKeyNames.Any(Function(x) x.Equals("RebootRequired", StringComparison.InvariantCultureIgnoreCase))
         End Function
 
         Private Shared Function GetSubKeyNames(keyPath As String, Optional force32BitHive As Boolean = False) As String()
